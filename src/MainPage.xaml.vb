@@ -1,0 +1,311 @@
+Imports Windows.ApplicationModel.Activation
+Imports System.Xml
+Imports System.Xml.Linq
+Imports Windows.UI
+Imports Windows.UI.Xaml
+Imports Windows.UI.Xaml.Controls
+Imports Windows.UI.Xaml.Media
+Imports Bing.Maps
+Imports System.Threading.Tasks
+
+
+Public NotInheritable Class MainPage
+    Inherits Page
+
+
+    Private zIndexNo As Integer = 0
+    Private zIndexNo2 As Integer = 0
+    Private myContent As String
+    Private myFile2 As New List(Of String)
+
+    Dim myUri As Uri = New Uri("http://nmz.mogken.com/api?c=10&f=xml", UriKind.Absolute)
+
+
+    Protected Overloads Overrides Sub OnNavigatedTo(e As Windows.UI.Xaml.Navigation.NavigationEventArgs)
+
+        DataShow()
+
+    End Sub
+
+    Private Sub DataShow()
+
+        Dim myHttpClient As New Net.Http.HttpClient
+
+        Dim getTask As Task(Of String)
+
+        getTask = myHttpClient.GetStringAsync(myUri)
+
+        ' Result blocks until the download finishes. myContent keeps this text for the save button
+        ' until a saved file replaces it.
+        myContent = getTask.Result
+        myMap.MapType = MapType.Aerial
+
+        Dim dateTimeText As String = String.Empty
+        Dim place As String = String.Empty
+        Dim _latitude As String = String.Empty
+        Dim _longitude As String = String.Empty
+        Dim magnitude As String = String.Empty
+        Dim intensity As String = String.Empty
+        Dim nowYear As Integer = DateTime.Now.Year
+        Dim nowMonth As Integer = DateTime.Now.Month
+        Dim nowNumberDay As Integer = DateTime.Now.Day
+        Dim dayStr = nowYear.ToString() + "-" + nowMonth.ToString("00") + "-" + nowNumberDay.ToString("00")
+
+        Dim xml As System.Xml.Linq.XElement = XElement.Parse(myContent)
+
+        For Each item As XElement In xml.Elements("item")
+
+            zIndexNo = zIndexNo + 1
+
+            ' If an item lacks any of these elements, Element returns Nothing and Value throws,
+            ' which stops the whole load.
+            place = item.Element("epicenter_location_name").Value
+
+            dateTimeText = item.Element("detection_date").Value
+            _latitude = item.Element("epicenter_coor_lat").Value
+            _longitude = item.Element("epicenter_coor_long").Value
+            magnitude = item.Element("magnitude").Value
+            intensity = item.Element("intensity").Value
+            ' The coordinate strings are converted to Double here. The centre moves with each
+            ' item, so the map ends centred on the last one.
+            myMap.Center = New Bing.Maps.Location(_latitude, _longitude)
+
+            'MapLayer()で「現在の情報」データ作成
+            Dim myStackPanelC As New StackPanel
+
+            Dim myEllipse3 As New Windows.UI.Xaml.Shapes.Ellipse
+            myEllipse3.Width = 20
+            myEllipse3.Height = 20
+            myEllipse3.Stroke = New SolidColorBrush(Colors.Blue)
+
+            ' zIndexNo rises once per item and is never reset, so each newer panel draws above
+            ' every older one, including those from earlier loads.
+            myStackPanelC.SetValue(Windows.UI.Xaml.Controls.Canvas.ZIndexProperty, zIndexNo)
+
+
+            myStackPanelC.Background = New SolidColorBrush(Colors.Gainsboro)
+            ' The details panel stays hidden until its ellipse is tapped. Tapping the panel hides
+            ' it again.
+            myStackPanelC.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+
+
+            Dim myTextBlock As New Windows.UI.Xaml.Controls.TextBlock
+            myTextBlock.Padding = New Windows.UI.Xaml.Thickness(5)
+            myTextBlock.Text = "発生日時=" + dateTimeText + vbNewLine + "震源地=" + place + vbNewLine + "マグニチュード=" + magnitude + vbNewLine + "震度=" + intensity
+            myTextBlock.Foreground = New SolidColorBrush(Colors.Navy)
+            myTextBlock.FontSize = 20
+
+
+            myStackPanelC.Children.Add(myTextBlock)
+
+            MapLayer.SetPosition(myStackPanelC, New Location(_latitude, _longitude))
+            myMap.Children.Add(myStackPanelC)
+
+
+            '震源の位置の表示
+            Dim todayDay As DateTime = DateTime.Now
+            ' Yesterday's date, zero-padded to match detection_date; for example, month 3 becomes
+            ' "03". Yesterday is orange, today red, anything older yellow.
+            Dim todayYear As Integer = todayDay.AddDays(-1).Year
+            Dim todayMonth = todayDay.AddDays(-1).Month.ToString("00")
+            Dim todayNumberDay = todayDay.AddDays(-1).Day.ToString("00")
+            Dim todayStr = CStr(todayYear) + "-" + todayMonth + "-" + todayNumberDay
+
+
+            If dateTimeText.Contains(todayStr) Then
+                myEllipse3.Fill = New SolidColorBrush(Colors.Orange)
+            Else
+                If dateTimeText.Contains(dayStr) Then
+                    myEllipse3.Fill = New SolidColorBrush(Colors.Red)
+                Else
+                    myEllipse3.Fill = New SolidColorBrush(Colors.Yellow)
+
+                End If
+
+            End If
+
+            MapLayer.SetPosition(myEllipse3, New Location(_latitude, _longitude))
+            myMap.Children.Add(myEllipse3)
+            ' myStackPanelC is declared inside the loop, so each lambda captures its own panel and
+            ' a tap opens only that quake's details.
+            AddHandler myEllipse3.Tapped, Sub() myStackPanelC.Visibility = Windows.UI.Xaml.Visibility.Visible
+            AddHandler myStackPanelC.Tapped, Sub() myStackPanelC.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+
+        Next
+
+    End Sub
+
+
+    Private Async Sub dataSaveButton_Click(sender As Object, e As RoutedEventArgs) Handles dataSaveButton.Click
+
+        Dim myTime As DateTime = DateTime.Now
+        ' The name is built from local time down to the second. CreateFileAsync without an option
+        ' fails if the name exists, so two saves in the same second throw.
+        Dim nameTime As String = myTime.ToString("yyyy年MM月dd日HH時mm分ss秒") + ".xml"
+
+        Dim myFolder1 = Windows.Storage.ApplicationData.Current.LocalFolder
+        ' OpenIfExists creates the folder on first use and reuses it afterwards.
+        Dim myFolder2 = Await myFolder1.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
+
+        Dim myFile1 = Await myFolder2.CreateFileAsync(nameTime)
+        Await Windows.Storage.FileIO.WriteTextAsync(myFile1, myContent)
+
+        Dim dialog As New Windows.UI.Popups.MessageDialog("データを保存しました。")
+        Await dialog.ShowAsync()
+
+    End Sub
+
+    Private Async Sub dataShowButton_Click(sender As Object, e As RoutedEventArgs) Handles dataShowButton.Click
+
+        ' The button text doubles as the mode flag, so these strings must match the XAML content
+        ' exactly.
+        Dim myButtonContent = Me.dataShowButton.Content.ToString
+
+        If myButtonContent = "過去のデータ一覧" Then
+
+            ListBox1.Visibility = Windows.UI.Xaml.Visibility.Visible
+
+            Dim myFolder1 = Windows.Storage.ApplicationData.Current.LocalFolder
+            Dim myFolder2 = Await myFolder1.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
+
+            Dim myFiles As IReadOnlyList(Of Windows.Storage.StorageFile) = Await myFolder2.GetFilesAsync()
+            Dim myFileNames As List(Of String) = New List(Of String)
+
+            For Each myFile1 In myFiles
+                myFileNames.Add(System.IO.Path.GetFileNameWithoutExtension(myFile1.Path))
+                ' myFile2 is added to on every listing and never cleared, so repeated listings
+                ' append duplicate paths after the first set.
+                myFile2.Add(myFile1.Path)
+
+            Next
+
+            ListBox1.ItemsSource = myFileNames
+            Me.dataShowButton.Content = "現在のデータ表示"
+
+        ElseIf myButtonContent = "現在のデータ表示" Then
+
+            ListBox1.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+            Me.dataShowButton.Content = "過去のデータ一覧"
+            ' Map children are never removed, so the fresh markers are placed over everything
+            ' already shown.
+            DataShow()
+
+        End If
+
+    End Sub
+
+
+    Private Async Sub ListBox1_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles ListBox1.SelectionChanged
+
+
+        zIndexNo2 = zIndexNo2 + 1
+        Dim myFolder1 = Windows.Storage.ApplicationData.Current.LocalFolder
+        Dim myFolder2 = Await myFolder1.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
+
+        Dim myFiles As IReadOnlyList(Of Windows.Storage.StorageFile) = Await myFolder2.GetFilesAsync()
+
+
+        Dim selectedIndex4 = ListBox1.SelectedIndex
+        Dim my6 As String
+
+        For Each myFile1 In myFiles
+
+            my6 = myFile1.Path
+
+            ' Paths are matched to the list by position: myFile2 is filled in the same order as
+            ' the list items, and IndexOf returns the first place a path appears.
+            If myFile2.IndexOf(my6) = selectedIndex4 Then
+
+                myContent = Await Windows.Storage.FileIO.ReadTextAsync(myFile1)
+
+                Dim dateTimeText As String = String.Empty
+                Dim place As String = String.Empty
+                Dim _latitude As String = String.Empty
+                Dim _longitude As String = String.Empty
+                Dim magnitude As String = String.Empty
+                Dim intensity As String = String.Empty
+                Dim nowYear As Integer = DateTime.Now.Year
+                Dim nowMonth As Integer = DateTime.Now.Month
+                Dim nowNumberDay As Integer = DateTime.Now.Day
+                Dim dayStr = nowYear.ToString() + "-" + nowMonth.ToString("00") + "-" + nowNumberDay.ToString("00")
+                Dim xml As System.Xml.Linq.XElement = XElement.Parse(myContent)
+
+                For Each item2 As XElement In xml.Elements("item")
+
+                    zIndexNo = zIndexNo + 1
+
+                    place = item2.Element("epicenter_location_name").Value
+                    dateTimeText = item2.Element("detection_date").Value
+                    _latitude = item2.Element("epicenter_coor_lat").Value
+                    _longitude = item2.Element("epicenter_coor_long").Value
+                    magnitude = item2.Element("magnitude").Value
+                    intensity = item2.Element("intensity").Value
+                    myMap.Center = New Bing.Maps.Location(_latitude, _longitude)
+
+                    'MapLayer()で「現在の情報」データ作成
+                    Dim myStackPanelC2 As New StackPanel
+
+                    Dim myEllipse4 As New Windows.UI.Xaml.Shapes.Ellipse
+                    myEllipse4.Width = 20
+                    myEllipse4.Height = 20
+                    myEllipse4.Stroke = New SolidColorBrush(Colors.Blue)
+
+                    ' All markers from one saved file share zIndexNo2, which rises by one per
+                    ' selection, so panels from a later selection draw above those from an earlier
+                    ' one.
+                    myStackPanelC2.SetValue(Windows.UI.Xaml.Controls.Canvas.ZIndexProperty, zIndexNo2)
+
+                    myStackPanelC2.Background = New SolidColorBrush(Colors.Gainsboro)
+                    myStackPanelC2.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+                    Dim myTextBlock2 As New Windows.UI.Xaml.Controls.TextBlock
+                    myTextBlock2.Padding = New Windows.UI.Xaml.Thickness(5)
+                    myTextBlock2.Text = "発生日時=" + dateTimeText + vbNewLine + "震源地=" + place + vbNewLine + "マグニチュード=" + magnitude + vbNewLine + "震度=" + intensity
+                    myTextBlock2.Foreground = New SolidColorBrush(Colors.Navy)
+                    myTextBlock2.FontSize = 20
+
+                    myStackPanelC2.Children.Add(myTextBlock2)
+
+                    MapLayer.SetPosition(myStackPanelC2, New Location(_latitude, _longitude))
+                    myMap.Children.Add(myStackPanelC2)
+
+
+                    '震源の位置の表示
+                    Dim todayDay As DateTime = DateTime.Now
+                    Dim todayYear As Integer = todayDay.AddDays(-1).Year
+                    Dim todayMonth = todayDay.AddDays(-1).Month.ToString("00")
+                    Dim todayNumberDay = todayDay.AddDays(-1).Day.ToString("00")
+                    Dim todayStr = CStr(todayYear) + "-" + todayMonth + "-" + todayNumberDay
+
+
+                    If dateTimeText.Contains(todayStr) Then
+                        myEllipse4.Fill = New SolidColorBrush(Colors.Orange)
+                    Else
+                        If dateTimeText.Contains(dayStr) Then
+                            myEllipse4.Fill = New SolidColorBrush(Colors.Red)
+                        Else
+                            myEllipse4.Fill = New SolidColorBrush(Colors.Yellow)
+
+                        End If
+
+                    End If
+
+
+
+                    MapLayer.SetPosition(myEllipse4, New Location(_latitude, _longitude))
+                    myMap.Children.Add(myEllipse4)
+                    AddHandler myEllipse4.Tapped, Sub() myStackPanelC2.Visibility = Windows.UI.Xaml.Visibility.Visible
+                    AddHandler myStackPanelC2.Tapped, Sub() myStackPanelC2.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+
+
+                Next
+
+            End If
+
+        Next
+        ' After a file is drawn, the list closes and the button returns to its listing mode.
+        ListBox1.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+        Me.dataShowButton.Content = "過去のデータ一覧"
+
+    End Sub
+
+End Class
