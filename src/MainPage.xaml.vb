@@ -139,15 +139,15 @@ Public NotInheritable Class MainPage
     Private Async Sub dataSaveButton_Click(sender As Object, e As RoutedEventArgs) Handles dataSaveButton.Click
 
         Dim myTime As DateTime = DateTime.Now
-        ' The name is built from local time down to the second. CreateFileAsync without an option
-        ' fails if the name exists, so two saves in the same second throw.
+        ' The name is built from local time down to the second. A second save in the same second
+        ' replaces the first.
         Dim nameTime As String = myTime.ToString("yyyy年MM月dd日HH時mm分ss秒") + ".xml"
 
         Dim myFolder1 = Windows.Storage.ApplicationData.Current.LocalFolder
         ' OpenIfExists creates the folder on first use and reuses it afterwards.
         Dim myFolder2 = Await myFolder1.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
 
-        Dim myFile1 = Await myFolder2.CreateFileAsync(nameTime)
+        Dim myFile1 = Await myFolder2.CreateFileAsync(nameTime, Windows.Storage.CreationCollisionOption.ReplaceExisting)
         Await Windows.Storage.FileIO.WriteTextAsync(myFile1, myContent)
 
         Dim dialog As New Windows.UI.Popups.MessageDialog("データを保存しました。")
@@ -170,11 +170,10 @@ Public NotInheritable Class MainPage
 
             Dim myFiles As IReadOnlyList(Of Windows.Storage.StorageFile) = Await myFolder2.GetFilesAsync()
             Dim myFileNames As List(Of String) = New List(Of String)
+            myFile2.Clear()
 
             For Each myFile1 In myFiles
                 myFileNames.Add(System.IO.Path.GetFileNameWithoutExtension(myFile1.Path))
-                ' myFile2 is added to on every listing and never cleared, so repeated listings
-                ' append duplicate paths after the first set.
                 myFile2.Add(myFile1.Path)
 
             Next

@@ -61,4 +61,63 @@ Public Class JobTests
         children(2).RaiseTapped()
         Assert.Equal(Visibility.Collapsed, CType(children(2).Visibility, Visibility))
     End Sub
+
+    <Fact>
+    Public Sub SaveWritesTheFeedTextAndASecondSaveInTheSameSecondReplacesIt()
+        Start()
+        Threading.Thread.Sleep(1000 - Date.Now.Millisecond)
+        Find("dataSaveButton").RaiseClick()
+        Find("dataSaveButton").RaiseClick()
+        Dim file = Assert.Single(IO.Directory.GetFiles(dataFolder))
+        Assert.Matches("/\d{4}年\d\d月\d\d日\d\d時\d\d分\d\d秒\.xml$", file)
+        Assert.Equal(New Net.Http.HttpClient().GetStringAsync("http://nmz.mogken.com/api?c=10&f=xml").Result, IO.File.ReadAllText(file))
+        Assert.Contains("データを保存しました。", output.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ListShowsTheSavedNamesInOrderAndNoneBeforeAnySave()
+        Start()
+        Dim show = Find("dataShowButton"), list = Find("ListBox1")
+        show.RaiseClick()
+        Assert.Equal("Visible 0 現在のデータ表示", $"{list.Visibility} {list.ItemsSource.Count} {show.Content}")
+        show.RaiseClick()
+        IO.File.WriteAllText(dataFolder & "/b.xml", "")
+        IO.File.WriteAllText(dataFolder & "/a.xml", "")
+        show.RaiseClick()
+        Assert.Equal({"a", "b"}, CType(list.ItemsSource, IEnumerable(Of String)))
+    End Sub
+
+    <Fact>
+    Public Sub SelectingASavedFileDrawsItsQuakesAndClosesTheList()
+        Start()
+        Call <quakes><%= Quake(1, "D", 40.4) %></quakes>.Save(dataFolder & "/saved.xml")
+        Find("dataShowButton").RaiseClick()
+        Find("ListBox1").SelectedIndex = 0
+        Dim map = Find("myMap")
+        Assert.Equal("8 40.4,140.4 Orange", $"{map.Children.Count} {map.Center} {map.Children(7).Fill.Color.Name}")
+        Assert.Equal("Collapsed 過去のデータ一覧", $"{Find("ListBox1").Visibility} {Find("dataShowButton").Content}")
+    End Sub
+
+    <Fact>
+    Public Sub BackToTheCurrentDataDownloadsAndDrawsTheFeedAgain()
+        Start()
+        Find("dataShowButton").RaiseClick()
+        Feed(Quake(0, "E", 43.5))
+        Find("dataShowButton").RaiseClick()
+        Dim map = Find("myMap")
+        Assert.Equal("8 43.5,143.5", $"{map.Children.Count} {map.Center}")
+        Assert.Equal("Collapsed 過去のデータ一覧", $"{Find("ListBox1").Visibility} {Find("dataShowButton").Content}")
+    End Sub
+
+    <Fact>
+    Public Sub ListingAgainAfterASaveReopensTheNewestFile()
+        IO.File.WriteAllText(dataFolder & "/0.xml", "<quakes/>")
+        Start()
+        Find("dataShowButton").RaiseClick()
+        Find("dataShowButton").RaiseClick()
+        Find("dataSaveButton").RaiseClick()
+        Find("dataShowButton").RaiseClick()
+        Find("ListBox1").SelectedIndex = 1
+        Assert.Equal(18, CInt(Find("myMap").Children.Count))
+    End Sub
 End Class
