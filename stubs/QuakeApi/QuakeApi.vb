@@ -5,7 +5,6 @@ Public Module QuakeApi
 
     Sub Main(args As String())
         Start(args(0), If(args.Length > 1, args(1), IO.Path.Combine(AppContext.BaseDirectory, "quakes.xml")))
-        Console.WriteLine("QuakeApi: listening on port " & args(0))
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 
@@ -26,7 +25,6 @@ Public Module QuakeApi
             Dim data = XElement.Load(dataFile)
             Dim items = data.Elements("item").OrderByDescending(Function(item) item.Element("detection_date").Value).Take(CInt(If(request.QueryString("c"), "10")))
             Dim body = Text.Encoding.UTF8.GetBytes(New XElement(data.Name, items).ToString())
-            context.Response.ContentType = "application/xml; charset=utf-8"
             context.Response.OutputStream.Write(body)
         Else
             context.Response.StatusCode = 404

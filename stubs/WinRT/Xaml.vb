@@ -26,14 +26,10 @@ Namespace Windows.UI.Xaml
     End Enum
 
     Public Class RoutedEventArgs
-        Inherits EventArgs
     End Class
 
     Public Structure Thickness
-        Public Left, Top, Right, Bottom As Double
-
         Public Sub New(uniformLength As Double)
-            Left = uniformLength : Top = uniformLength : Right = uniformLength : Bottom = uniformLength
         End Sub
     End Structure
 
