@@ -27,7 +27,7 @@ Public NotInheritable Class MainPage
 
     End Sub
 
-    Private Sub DataShow()
+    Private Async Sub DataShow()
 
         Dim myHttpClient As New Net.Http.HttpClient
 
@@ -35,9 +35,14 @@ Public NotInheritable Class MainPage
 
         getTask = myHttpClient.GetStringAsync(myUri)
 
-        ' Result blocks until the download finishes. myContent keeps this text for the save button
-        ' until a saved file replaces it.
-        myContent = getTask.Result
+        ' Await frees the UI thread during the download; a failed download is told and draws nothing.
+        ' myContent keeps this text for the save button until a saved file replaces it.
+        Try
+            myContent = Await getTask
+        Catch ex As Exception
+            Call New Windows.UI.Popups.MessageDialog("データを取得できませんでした。").ShowAsync()
+            Return
+        End Try
         myMap.MapType = MapType.Aerial
 
         Dim dateTimeText As String = String.Empty
@@ -138,6 +143,7 @@ Public NotInheritable Class MainPage
 
     Private Async Sub dataSaveButton_Click(sender As Object, e As RoutedEventArgs) Handles dataSaveButton.Click
 
+        If myContent Is Nothing Then Return
         Dim myTime As DateTime = DateTime.Now
         ' The name is built from local time down to the second. A second save in the same second
         ' replaces the first.

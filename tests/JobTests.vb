@@ -40,7 +40,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub LaunchMarksEachQuakeWithItsColourAndHiddenDetails()
+    Public Sub LaunchMarksEachQuakeWithItsColourAndHiddenDetailsOrTellsAFailedDownload()
         Start()
         Dim map = Find("myMap"), quakes = XElement.Load(feedFile).Elements().ToList(), colours = {"Red", "Orange", "Yellow"}
         Assert.Equal("Aerial 33.3,133.3 6", $"{map.MapType} {map.Center} {map.Children.Count}")
@@ -50,6 +50,16 @@ Public Class JobTests
             Assert.Equal($"発生日時={q.<detection_date>.Value}{vbCrLf}震源地={q.<epicenter_location_name>.Value}{vbCrLf}マグニチュード={q.<magnitude>.Value}{vbCrLf}震度={q.<intensity>.Value}", CStr(panel.Children(0).Text))
             Assert.Equal($"{q.<epicenter_coor_lat>.Value},{q.<epicenter_coor_long>.Value} {colours(i)}", $"{ellipse.GetValue(MapLayer.PositionProperty)} {ellipse.Fill.Color.Name}")
         Next
+        Dim proxy = Net.Http.HttpClient.DefaultProxy
+        Net.Http.HttpClient.DefaultProxy = New Net.WebProxy("http://127.0.0.1:1")
+        Try
+            Start()
+        Finally
+            Net.Http.HttpClient.DefaultProxy = proxy
+        End Try
+        Find("dataSaveButton").RaiseClick()
+        Assert.Empty(IO.Directory.GetFiles(dataFolder))
+        Assert.Contains("データを取得できませんでした。", output.ToString())
     End Sub
 
     <Fact>

@@ -83,8 +83,9 @@ Namespace Windows.UI.Xaml
         Public Shared ReadOnly Property Current As New Window
         Public Property Content As UIElement
 
-        ' Shows the window: here, prints it as text, one line an element.
+        ' Shows the window once the Async Subs end: here, prints it as text, one line an element.
         Public Sub Activate()
+            Dispatcher.WaitIdle()
             Print(Content, "", "")
         End Sub
 
@@ -107,6 +108,24 @@ Namespace Windows.UI.Xaml
         End Sub
     End Class
 
+    ' The UI thread's dispatcher: counts the running Async Subs, for the host to wait on.
+    Friend Class Dispatcher
+        Inherits Threading.SynchronizationContext
+        Private Shared running As Integer
+
+        Public Overrides Sub OperationStarted()
+            Threading.Interlocked.Increment(running)
+        End Sub
+
+        Public Overrides Sub OperationCompleted()
+            Threading.Interlocked.Decrement(running)
+        End Sub
+
+        Public Shared Sub WaitIdle()
+            Threading.SpinWait.SpinUntil(Function() running = 0)
+        End Sub
+    End Class
+
     Public Delegate Sub ApplicationInitializationCallback(p As ApplicationInitializationCallbackParams)
 
     Public Class ApplicationInitializationCallbackParams
@@ -125,6 +144,7 @@ Namespace Windows.UI.Xaml
         ' The host: creates and launches the app, then reads input lines until they end, each a click
         ' ("NAME"), a list selection or a tap on a panel's child ("NAME N"), and shows the window after each.
         Public Shared Sub Start(callback As ApplicationInitializationCallback)
+            Threading.SynchronizationContext.SetSynchronizationContext(New Dispatcher)
             callback(New ApplicationInitializationCallbackParams)
             current.OnLaunched(New ApplicationModel.Activation.LaunchActivatedEventArgs)
             Dim line = Console.ReadLine()
@@ -230,6 +250,7 @@ Namespace Windows.UI.Xaml.Controls
         ' The host's click.
         Public Sub RaiseClick()
             RaiseEvent Click(Me, New RoutedEventArgs)
+            Dispatcher.WaitIdle()
         End Sub
     End Class
 
