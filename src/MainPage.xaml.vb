@@ -21,7 +21,7 @@ Public NotInheritable Class MainPage
     Dim myUri As Uri = New Uri("http://nmz.mogken.com/api?c=10&f=xml", UriKind.Absolute)
 
 
-    Protected Overloads Overrides Sub OnNavigatedTo(e As Windows.UI.Xaml.Navigation.NavigationEventArgs)
+    Protected Overrides Sub OnNavigatedTo(e As Windows.UI.Xaml.Navigation.NavigationEventArgs)
 
         DataShow()
 
@@ -31,14 +31,10 @@ Public NotInheritable Class MainPage
 
         Dim myHttpClient As New Net.Http.HttpClient
 
-        Dim getTask As Task(Of String)
-
-        getTask = myHttpClient.GetStringAsync(myUri)
-
         ' Await frees the UI thread during the download; a failed download is told and draws nothing.
         ' myContent keeps this text for the save button until a saved file replaces it.
         Try
-            myContent = Await getTask
+            myContent = Await myHttpClient.GetStringAsync(myUri)
         Catch ex As Exception
             Call New Windows.UI.Popups.MessageDialog("データを取得できませんでした。").ShowAsync()
             Return
@@ -211,15 +207,12 @@ Public NotInheritable Class MainPage
 
 
         Dim selectedIndex4 = ListBox1.SelectedIndex
-        Dim my6 As String
 
         For Each myFile1 In myFiles
 
-            my6 = myFile1.Path
-
             ' Paths are matched to the list by position: myFile2 is filled in the same order as
             ' the list items, and IndexOf returns the first place a path appears.
-            If myFile2.IndexOf(my6) = selectedIndex4 Then
+            If myFile2.IndexOf(myFile1.Path) = selectedIndex4 Then
 
                 myContent = Await Windows.Storage.FileIO.ReadTextAsync(myFile1)
 
