@@ -14,9 +14,9 @@ Public NotInheritable Class MainPage
 
 
     Private zIndexNo As Integer = 0
-    Private zIndexNo2 As Integer = 0
+    Private savedZIndexNo As Integer = 0
     Private myContent As String
-    Private myFile2 As New List(Of String)
+    Private myFilePaths As New List(Of String)
 
     Dim myUri As Uri = New Uri("http://nmz.mogken.com/api?c=10&f=xml", UriKind.Absolute)
 
@@ -72,22 +72,22 @@ Public NotInheritable Class MainPage
             myMap.Center = New Bing.Maps.Location(_latitude, _longitude)
 
             'MapLayer()で「現在の情報」データ作成
-            Dim myStackPanelC As New StackPanel
+            Dim myStackPanel As New StackPanel
 
-            Dim myEllipse3 As New Windows.UI.Xaml.Shapes.Ellipse
-            myEllipse3.Width = 20
-            myEllipse3.Height = 20
-            myEllipse3.Stroke = New SolidColorBrush(Colors.Blue)
+            Dim myEllipse As New Windows.UI.Xaml.Shapes.Ellipse
+            myEllipse.Width = 20
+            myEllipse.Height = 20
+            myEllipse.Stroke = New SolidColorBrush(Colors.Blue)
 
             ' zIndexNo rises once per item and is never reset, so each newer panel draws above
             ' every older one, including those from earlier loads.
-            myStackPanelC.SetValue(Windows.UI.Xaml.Controls.Canvas.ZIndexProperty, zIndexNo)
+            myStackPanel.SetValue(Windows.UI.Xaml.Controls.Canvas.ZIndexProperty, zIndexNo)
 
 
-            myStackPanelC.Background = New SolidColorBrush(Colors.Gainsboro)
+            myStackPanel.Background = New SolidColorBrush(Colors.Gainsboro)
             ' The details panel stays hidden until its ellipse is tapped. Tapping the panel hides
             ' it again.
-            myStackPanelC.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+            myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Collapsed
 
 
             Dim myTextBlock As New Windows.UI.Xaml.Controls.TextBlock
@@ -97,10 +97,10 @@ Public NotInheritable Class MainPage
             myTextBlock.FontSize = 20
 
 
-            myStackPanelC.Children.Add(myTextBlock)
+            myStackPanel.Children.Add(myTextBlock)
 
-            MapLayer.SetPosition(myStackPanelC, New Location(_latitude, _longitude))
-            myMap.Children.Add(myStackPanelC)
+            MapLayer.SetPosition(myStackPanel, New Location(_latitude, _longitude))
+            myMap.Children.Add(myStackPanel)
 
 
             '震源の位置の表示
@@ -114,23 +114,23 @@ Public NotInheritable Class MainPage
 
 
             If dateTimeText.Contains(todayStr) Then
-                myEllipse3.Fill = New SolidColorBrush(Colors.Orange)
+                myEllipse.Fill = New SolidColorBrush(Colors.Orange)
             Else
                 If dateTimeText.Contains(dayStr) Then
-                    myEllipse3.Fill = New SolidColorBrush(Colors.Red)
+                    myEllipse.Fill = New SolidColorBrush(Colors.Red)
                 Else
-                    myEllipse3.Fill = New SolidColorBrush(Colors.Yellow)
+                    myEllipse.Fill = New SolidColorBrush(Colors.Yellow)
 
                 End If
 
             End If
 
-            MapLayer.SetPosition(myEllipse3, New Location(_latitude, _longitude))
-            myMap.Children.Add(myEllipse3)
-            ' myStackPanelC is declared inside the loop, so each lambda captures its own panel and
+            MapLayer.SetPosition(myEllipse, New Location(_latitude, _longitude))
+            myMap.Children.Add(myEllipse)
+            ' myStackPanel is declared inside the loop, so each lambda captures its own panel and
             ' a tap opens only that quake's details.
-            AddHandler myEllipse3.Tapped, Sub() myStackPanelC.Visibility = Windows.UI.Xaml.Visibility.Visible
-            AddHandler myStackPanelC.Tapped, Sub() myStackPanelC.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+            AddHandler myEllipse.Tapped, Sub() myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Visible
+            AddHandler myStackPanel.Tapped, Sub() myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Collapsed
 
         Next
 
@@ -145,12 +145,12 @@ Public NotInheritable Class MainPage
         ' replaces the first.
         Dim nameTime As String = myTime.ToString("yyyy年MM月dd日HH時mm分ss秒") + ".xml"
 
-        Dim myFolder1 = Windows.Storage.ApplicationData.Current.LocalFolder
+        Dim myLocalFolder = Windows.Storage.ApplicationData.Current.LocalFolder
         ' OpenIfExists creates the folder on first use and reuses it afterwards.
-        Dim myFolder2 = Await myFolder1.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
+        Dim myDataFolder = Await myLocalFolder.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
 
-        Dim myFile1 = Await myFolder2.CreateFileAsync(nameTime, Windows.Storage.CreationCollisionOption.ReplaceExisting)
-        Await Windows.Storage.FileIO.WriteTextAsync(myFile1, myContent)
+        Dim myFile = Await myDataFolder.CreateFileAsync(nameTime, Windows.Storage.CreationCollisionOption.ReplaceExisting)
+        Await Windows.Storage.FileIO.WriteTextAsync(myFile, myContent)
 
         Dim dialog As New Windows.UI.Popups.MessageDialog("データを保存しました。")
         Await dialog.ShowAsync()
@@ -167,16 +167,16 @@ Public NotInheritable Class MainPage
 
             ListBox1.Visibility = Windows.UI.Xaml.Visibility.Visible
 
-            Dim myFolder1 = Windows.Storage.ApplicationData.Current.LocalFolder
-            Dim myFolder2 = Await myFolder1.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
+            Dim myLocalFolder = Windows.Storage.ApplicationData.Current.LocalFolder
+            Dim myDataFolder = Await myLocalFolder.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
 
-            Dim myFiles As IReadOnlyList(Of Windows.Storage.StorageFile) = Await myFolder2.GetFilesAsync()
+            Dim myFiles As IReadOnlyList(Of Windows.Storage.StorageFile) = Await myDataFolder.GetFilesAsync()
             Dim myFileNames As List(Of String) = New List(Of String)
-            myFile2.Clear()
+            myFilePaths.Clear()
 
-            For Each myFile1 In myFiles
-                myFileNames.Add(System.IO.Path.GetFileNameWithoutExtension(myFile1.Path))
-                myFile2.Add(myFile1.Path)
+            For Each myFile In myFiles
+                myFileNames.Add(System.IO.Path.GetFileNameWithoutExtension(myFile.Path))
+                myFilePaths.Add(myFile.Path)
 
             Next
 
@@ -199,22 +199,22 @@ Public NotInheritable Class MainPage
     Private Async Sub ListBox1_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles ListBox1.SelectionChanged
 
 
-        zIndexNo2 = zIndexNo2 + 1
-        Dim myFolder1 = Windows.Storage.ApplicationData.Current.LocalFolder
-        Dim myFolder2 = Await myFolder1.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
+        savedZIndexNo = savedZIndexNo + 1
+        Dim myLocalFolder = Windows.Storage.ApplicationData.Current.LocalFolder
+        Dim myDataFolder = Await myLocalFolder.CreateFolderAsync("EarthQuakeData", Windows.Storage.CreationCollisionOption.OpenIfExists)
 
-        Dim myFiles As IReadOnlyList(Of Windows.Storage.StorageFile) = Await myFolder2.GetFilesAsync()
+        Dim myFiles As IReadOnlyList(Of Windows.Storage.StorageFile) = Await myDataFolder.GetFilesAsync()
 
 
-        Dim selectedIndex4 = ListBox1.SelectedIndex
+        Dim selectedIndex = ListBox1.SelectedIndex
 
-        For Each myFile1 In myFiles
+        For Each myFile In myFiles
 
-            ' Paths are matched to the list by position: myFile2 is filled in the same order as
+            ' Paths are matched to the list by position: myFilePaths is filled in the same order as
             ' the list items, and IndexOf returns the first place a path appears.
-            If myFile2.IndexOf(myFile1.Path) = selectedIndex4 Then
+            If myFilePaths.IndexOf(myFile.Path) = selectedIndex Then
 
-                myContent = Await Windows.Storage.FileIO.ReadTextAsync(myFile1)
+                myContent = Await Windows.Storage.FileIO.ReadTextAsync(myFile)
 
                 Dim dateTimeText As String = String.Empty
                 Dim place As String = String.Empty
@@ -228,43 +228,43 @@ Public NotInheritable Class MainPage
                 Dim dayStr = nowYear.ToString() + "-" + nowMonth.ToString("00") + "-" + nowNumberDay.ToString("00")
                 Dim xml As System.Xml.Linq.XElement = XElement.Parse(myContent)
 
-                For Each item2 As XElement In xml.Elements("item")
+                For Each item As XElement In xml.Elements("item")
 
                     zIndexNo = zIndexNo + 1
 
-                    place = item2.Element("epicenter_location_name").Value
-                    dateTimeText = item2.Element("detection_date").Value
-                    _latitude = item2.Element("epicenter_coor_lat").Value
-                    _longitude = item2.Element("epicenter_coor_long").Value
-                    magnitude = item2.Element("magnitude").Value
-                    intensity = item2.Element("intensity").Value
+                    place = item.Element("epicenter_location_name").Value
+                    dateTimeText = item.Element("detection_date").Value
+                    _latitude = item.Element("epicenter_coor_lat").Value
+                    _longitude = item.Element("epicenter_coor_long").Value
+                    magnitude = item.Element("magnitude").Value
+                    intensity = item.Element("intensity").Value
                     myMap.Center = New Bing.Maps.Location(_latitude, _longitude)
 
                     'MapLayer()で「現在の情報」データ作成
-                    Dim myStackPanelC2 As New StackPanel
+                    Dim myStackPanel As New StackPanel
 
-                    Dim myEllipse4 As New Windows.UI.Xaml.Shapes.Ellipse
-                    myEllipse4.Width = 20
-                    myEllipse4.Height = 20
-                    myEllipse4.Stroke = New SolidColorBrush(Colors.Blue)
+                    Dim myEllipse As New Windows.UI.Xaml.Shapes.Ellipse
+                    myEllipse.Width = 20
+                    myEllipse.Height = 20
+                    myEllipse.Stroke = New SolidColorBrush(Colors.Blue)
 
-                    ' All markers from one saved file share zIndexNo2, which rises by one per
+                    ' All markers from one saved file share savedZIndexNo, which rises by one per
                     ' selection, so panels from a later selection draw above those from an earlier
                     ' one.
-                    myStackPanelC2.SetValue(Windows.UI.Xaml.Controls.Canvas.ZIndexProperty, zIndexNo2)
+                    myStackPanel.SetValue(Windows.UI.Xaml.Controls.Canvas.ZIndexProperty, savedZIndexNo)
 
-                    myStackPanelC2.Background = New SolidColorBrush(Colors.Gainsboro)
-                    myStackPanelC2.Visibility = Windows.UI.Xaml.Visibility.Collapsed
-                    Dim myTextBlock2 As New Windows.UI.Xaml.Controls.TextBlock
-                    myTextBlock2.Padding = New Windows.UI.Xaml.Thickness(5)
-                    myTextBlock2.Text = "発生日時=" + dateTimeText + vbNewLine + "震源地=" + place + vbNewLine + "マグニチュード=" + magnitude + vbNewLine + "震度=" + intensity
-                    myTextBlock2.Foreground = New SolidColorBrush(Colors.Navy)
-                    myTextBlock2.FontSize = 20
+                    myStackPanel.Background = New SolidColorBrush(Colors.Gainsboro)
+                    myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+                    Dim myTextBlock As New Windows.UI.Xaml.Controls.TextBlock
+                    myTextBlock.Padding = New Windows.UI.Xaml.Thickness(5)
+                    myTextBlock.Text = "発生日時=" + dateTimeText + vbNewLine + "震源地=" + place + vbNewLine + "マグニチュード=" + magnitude + vbNewLine + "震度=" + intensity
+                    myTextBlock.Foreground = New SolidColorBrush(Colors.Navy)
+                    myTextBlock.FontSize = 20
 
-                    myStackPanelC2.Children.Add(myTextBlock2)
+                    myStackPanel.Children.Add(myTextBlock)
 
-                    MapLayer.SetPosition(myStackPanelC2, New Location(_latitude, _longitude))
-                    myMap.Children.Add(myStackPanelC2)
+                    MapLayer.SetPosition(myStackPanel, New Location(_latitude, _longitude))
+                    myMap.Children.Add(myStackPanel)
 
 
                     '震源の位置の表示
@@ -276,12 +276,12 @@ Public NotInheritable Class MainPage
 
 
                     If dateTimeText.Contains(todayStr) Then
-                        myEllipse4.Fill = New SolidColorBrush(Colors.Orange)
+                        myEllipse.Fill = New SolidColorBrush(Colors.Orange)
                     Else
                         If dateTimeText.Contains(dayStr) Then
-                            myEllipse4.Fill = New SolidColorBrush(Colors.Red)
+                            myEllipse.Fill = New SolidColorBrush(Colors.Red)
                         Else
-                            myEllipse4.Fill = New SolidColorBrush(Colors.Yellow)
+                            myEllipse.Fill = New SolidColorBrush(Colors.Yellow)
 
                         End If
 
@@ -289,10 +289,10 @@ Public NotInheritable Class MainPage
 
 
 
-                    MapLayer.SetPosition(myEllipse4, New Location(_latitude, _longitude))
-                    myMap.Children.Add(myEllipse4)
-                    AddHandler myEllipse4.Tapped, Sub() myStackPanelC2.Visibility = Windows.UI.Xaml.Visibility.Visible
-                    AddHandler myStackPanelC2.Tapped, Sub() myStackPanelC2.Visibility = Windows.UI.Xaml.Visibility.Collapsed
+                    MapLayer.SetPosition(myEllipse, New Location(_latitude, _longitude))
+                    myMap.Children.Add(myEllipse)
+                    AddHandler myEllipse.Tapped, Sub() myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Visible
+                    AddHandler myStackPanel.Tapped, Sub() myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Collapsed
 
 
                 Next
