@@ -107,13 +107,13 @@ Public NotInheritable Class MainPage
             Dim todayDay As DateTime = DateTime.Now
             ' Yesterday's date, zero-padded to match detection_date; for example, month 3 becomes
             ' "03". Yesterday is orange, today red, anything older yellow.
-            Dim todayYear As Integer = todayDay.AddDays(-1).Year
-            Dim todayMonth = todayDay.AddDays(-1).Month.ToString("00")
-            Dim todayNumberDay = todayDay.AddDays(-1).Day.ToString("00")
-            Dim todayStr = CStr(todayYear) + "-" + todayMonth + "-" + todayNumberDay
+            Dim yesterdayYear As Integer = todayDay.AddDays(-1).Year
+            Dim yesterdayMonth = todayDay.AddDays(-1).Month.ToString("00")
+            Dim yesterdayNumberDay = todayDay.AddDays(-1).Day.ToString("00")
+            Dim yesterdayStr = CStr(yesterdayYear) + "-" + yesterdayMonth + "-" + yesterdayNumberDay
 
 
-            If dateTimeText.Contains(todayStr) Then
+            If dateTimeText.Contains(yesterdayStr) Then
                 myEllipse.Fill = New SolidColorBrush(Colors.Orange)
             Else
                 If dateTimeText.Contains(dayStr) Then
@@ -269,13 +269,13 @@ Public NotInheritable Class MainPage
 
                     '震源の位置の表示
                     Dim todayDay As DateTime = DateTime.Now
-                    Dim todayYear As Integer = todayDay.AddDays(-1).Year
-                    Dim todayMonth = todayDay.AddDays(-1).Month.ToString("00")
-                    Dim todayNumberDay = todayDay.AddDays(-1).Day.ToString("00")
-                    Dim todayStr = CStr(todayYear) + "-" + todayMonth + "-" + todayNumberDay
+                    Dim yesterdayYear As Integer = todayDay.AddDays(-1).Year
+                    Dim yesterdayMonth = todayDay.AddDays(-1).Month.ToString("00")
+                    Dim yesterdayNumberDay = todayDay.AddDays(-1).Day.ToString("00")
+                    Dim yesterdayStr = CStr(yesterdayYear) + "-" + yesterdayMonth + "-" + yesterdayNumberDay
 
 
-                    If dateTimeText.Contains(todayStr) Then
+                    If dateTimeText.Contains(yesterdayStr) Then
                         myEllipse.Fill = New SolidColorBrush(Colors.Orange)
                     Else
                         If dateTimeText.Contains(dayStr) Then
