@@ -43,8 +43,8 @@ Public NotInheritable Class MainPage
 
         Dim dateTimeText As String = String.Empty
         Dim place As String = String.Empty
-        Dim _latitude As String = String.Empty
-        Dim _longitude As String = String.Empty
+        Dim latitude As String = String.Empty
+        Dim longitude As String = String.Empty
         Dim magnitude As String = String.Empty
         Dim intensity As String = String.Empty
         Dim nowYear As Integer = DateTime.Now.Year
@@ -63,13 +63,13 @@ Public NotInheritable Class MainPage
             place = item.Element("epicenter_location_name").Value
 
             dateTimeText = item.Element("detection_date").Value
-            _latitude = item.Element("epicenter_coor_lat").Value
-            _longitude = item.Element("epicenter_coor_long").Value
+            latitude = item.Element("epicenter_coor_lat").Value
+            longitude = item.Element("epicenter_coor_long").Value
             magnitude = item.Element("magnitude").Value
             intensity = item.Element("intensity").Value
             ' The coordinate strings are converted to Double here. The centre moves with each
             ' item, so the map ends centred on the last one.
-            myMap.Center = New Bing.Maps.Location(_latitude, _longitude)
+            myMap.Center = New Bing.Maps.Location(latitude, longitude)
 
             'MapLayer()で「現在の情報」データ作成
             Dim myStackPanel As New StackPanel
@@ -99,7 +99,7 @@ Public NotInheritable Class MainPage
 
             myStackPanel.Children.Add(myTextBlock)
 
-            MapLayer.SetPosition(myStackPanel, New Location(_latitude, _longitude))
+            MapLayer.SetPosition(myStackPanel, New Location(latitude, longitude))
             myMap.Children.Add(myStackPanel)
 
 
@@ -125,7 +125,7 @@ Public NotInheritable Class MainPage
 
             End If
 
-            MapLayer.SetPosition(myEllipse, New Location(_latitude, _longitude))
+            MapLayer.SetPosition(myEllipse, New Location(latitude, longitude))
             myMap.Children.Add(myEllipse)
             ' myStackPanel is declared inside the loop, so each lambda captures its own panel and
             ' a tap opens only that quake's details.
@@ -218,8 +218,8 @@ Public NotInheritable Class MainPage
 
                 Dim dateTimeText As String = String.Empty
                 Dim place As String = String.Empty
-                Dim _latitude As String = String.Empty
-                Dim _longitude As String = String.Empty
+                Dim latitude As String = String.Empty
+                Dim longitude As String = String.Empty
                 Dim magnitude As String = String.Empty
                 Dim intensity As String = String.Empty
                 Dim nowYear As Integer = DateTime.Now.Year
@@ -234,11 +234,11 @@ Public NotInheritable Class MainPage
 
                     place = item.Element("epicenter_location_name").Value
                     dateTimeText = item.Element("detection_date").Value
-                    _latitude = item.Element("epicenter_coor_lat").Value
-                    _longitude = item.Element("epicenter_coor_long").Value
+                    latitude = item.Element("epicenter_coor_lat").Value
+                    longitude = item.Element("epicenter_coor_long").Value
                     magnitude = item.Element("magnitude").Value
                     intensity = item.Element("intensity").Value
-                    myMap.Center = New Bing.Maps.Location(_latitude, _longitude)
+                    myMap.Center = New Bing.Maps.Location(latitude, longitude)
 
                     'MapLayer()で「現在の情報」データ作成
                     Dim myStackPanel As New StackPanel
@@ -263,7 +263,7 @@ Public NotInheritable Class MainPage
 
                     myStackPanel.Children.Add(myTextBlock)
 
-                    MapLayer.SetPosition(myStackPanel, New Location(_latitude, _longitude))
+                    MapLayer.SetPosition(myStackPanel, New Location(latitude, longitude))
                     myMap.Children.Add(myStackPanel)
 
 
@@ -289,7 +289,7 @@ Public NotInheritable Class MainPage
 
 
 
-                    MapLayer.SetPosition(myEllipse, New Location(_latitude, _longitude))
+                    MapLayer.SetPosition(myEllipse, New Location(latitude, longitude))
                     myMap.Children.Add(myEllipse)
                     AddHandler myEllipse.Tapped, Sub() myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Visible
                     AddHandler myStackPanel.Tapped, Sub() myStackPanel.Visibility = Windows.UI.Xaml.Visibility.Collapsed
