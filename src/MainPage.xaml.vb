@@ -6,7 +6,6 @@ Imports Windows.UI.Xaml
 Imports Windows.UI.Xaml.Controls
 Imports Windows.UI.Xaml.Media
 Imports Bing.Maps
-Imports System.Threading.Tasks
 
 
 Public NotInheritable Class MainPage
